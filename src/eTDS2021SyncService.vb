@@ -21,7 +21,7 @@ Public Class eTDS2021SyncService
 
     Public Shared Sub Main(args() As String)
         Try
-            If Environment.UserInteractive Then
+            If Environment.UserInteractive OrElse args.Length > 0 Then
                 If args.Length > 0 Then
                     Select Case args(0)
                         Case "-install"
@@ -254,7 +254,7 @@ Public Class eTDS2021SyncService
             eTDSVersionClient = ClsFileDetail.executeScaler("SELECT MAX(LiveUpdateNo) AS LiveUpdateNo FROM etdsLiveUpdate")
             WriteToFile("[BaseVersion] " & BaseVersion)
             ApplicationPath = Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath)
-            Dim versionUrl As String = "https://updates.example/downloads/ETDS2025/GetVersonDetails/VerDetails.txt"
+            Dim versionUrl As String = ConfigurationManager.AppSettings("VersionUrl")
             Dim jsonText As String = Await DownloadTextFileAsync(versionUrl)
             Dim root As RootObject = JsonConvert.DeserializeObject(Of RootObject)(jsonText)
             CurrentVersion = root.ETDS.Version
