@@ -443,7 +443,7 @@ ReConnect:
             Dim utf8Decode As System.Text.Decoder = encoding.GetDecoder()
             Dim todecode_byte As Byte() = Convert.FromBase64String(str)
             Dim charCount As Integer = utf8Decode.GetCharCount(todecode_byte, 0, todecode_byte.Length)
-            Dim decoded_char As Char() = New Char(charCount) {}
+            Dim decoded_char As Char() = New Char(charCount - 1) {}
             utf8Decode.GetChars(todecode_byte, 0, todecode_byte.Length, decoded_char, 0)
             Dim result As String = New [String](decoded_char)
             Return result

@@ -74,6 +74,14 @@ Public Class FileDetailTests
     End Sub
 
     <Fact>
+    Public Sub EncryptedConnectionStringDecryptsToItself()
+        Dim connection As String = "Provider=SQLOLEDB;Data Source=eTDS2012.db"
+
+        Assert.Equal(connection, ClsFileDetail.DecryptString(ClsFileDetail.EncryptString(connection)))
+        Assert.Equal("Initial Catalog=eTDS2012", ClsFileDetail.EncryptString("Initial Catalog=eTDS2012"))
+    End Sub
+
+    <Fact>
     Public Sub FileHeldOpenIsInUse()
         Dim held As String = Path.Combine(Folder, "held.txt")
         File.WriteAllText(held, "held")
