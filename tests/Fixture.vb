@@ -7,14 +7,14 @@ Module Fixture
     Public ReadOnly Repo As String = Path.GetFullPath(Path.Combine(Folder, "..", "..", "..", ".."))
     Public ReadOnly Www As String = Path.Combine(Repo, "stubs", "www")
     Public Const ServerUrl As String = "http://127.0.0.1:8712/"
+    Private ReadOnly LogFile As String = Path.Combine(Folder, "Temp", "eTDS2021SyncService.txt")
 
     Public Function Log() As String
-        Dim logFile As String = Path.Combine(Folder, "Temp", "eTDS2021SyncService.txt")
-        Return If(File.Exists(logFile), File.ReadAllText(logFile), "")
+        Return If(File.Exists(LogFile), File.ReadAllText(LogFile), "")
     End Function
 
     Public Sub ClearLog()
-        File.Delete(Path.Combine(Folder, "Temp", "eTDS2021SyncService.txt"))
+        File.Delete(LogFile)
     End Sub
 
     ' A new database at live update 2600, made from src/Schema.sql through the service's own executequery.
