@@ -84,7 +84,7 @@ Public Class ClsFileDetail
                         fInfo.filePath = fullNameWithPath.Replace(MainPath, "").TrimEnd("\")
                         fInfo.filePath = fInfo.filePath.Replace("\bin", "").TrimEnd("\")
                     Else
-                        fInfo.filePath = fullNameWithPath.Substring(fullNameWithPath.IndexOf("\bin\")).TrimEnd("\")
+                        fInfo.filePath = If(fullNameWithPath.Contains("\bin\"), fullNameWithPath.Substring(fullNameWithPath.IndexOf("\bin\")), fullNameWithPath.Replace(MainPath, "")).TrimEnd("\")
                     End If
 
                     fInfo.CreatedDate = Convert.ToString(System.IO.File.GetCreationTime(strFileNameWithPath).Ticks())
@@ -206,7 +206,7 @@ Public Class ClsFileDetail
                     End Using
                 End Using
             ElseIf System.IO.Path.GetExtension(sActualFileName) = ".zip" Then
-                System.IO.File.Copy(downloadedFile.FullName.Replace("~zip", ""), System.IO.Path.GetDirectoryName(downloadedFile.FullName).Replace("binZip", "binZip2") & "\\" & downloadedFile.Name.Replace("~zip", ""))
+                System.IO.File.Copy(downloadedFile.FullName.Replace("~zip", ""), System.IO.Path.GetDirectoryName(downloadedFile.FullName).Replace("binZip", "binZip2") & "\\" & downloadedFile.Name.Replace("~zip", ""), True)
             End If
             sActualFileName = sActualFileName.Replace(CurrentVersion, "")
             Dim ctime As New DateTime(CLng(fileDetail.CreatedDate))
@@ -317,6 +317,7 @@ Public Class ClsFileDetail
                 conn = New OleDbConnection(connectionString)
                 Dim objStreamReader As IO.StreamReader
                 objStreamReader = My.Computer.FileSystem.OpenTextFileReader(strVersionFileName)
+                Using objStreamReader
                 Dim strFile As String = ""
                 Do
                     strFile = objStreamReader.ReadLine
@@ -329,6 +330,7 @@ Public Class ClsFileDetail
                     End If
                 Loop Until strFile Is Nothing
                 objStreamReader.Close()
+                End Using
                 Return True
             Catch ex As Exception
                 eTDS2021SyncService.WriteToFile("[Error: 202116] " & ex.Message.ToString)
@@ -339,7 +341,7 @@ Public Class ClsFileDetail
         Catch exm As Exception
             Return False
         End Try
-        Return True
+        Return False
     End Function
     Public Shared Function executequery(ByVal str As String) As Boolean
         Dim bln As Boolean = False
@@ -485,6 +487,7 @@ ReConnect:
               request.Headers.Range = New Net.Http.Headers.RangeHeaderValue(startByte, endByte)
 
               Dim partResponse = Await client.SendAsync(request)
+              If partResponse.StatusCode <> Net.HttpStatusCode.PartialContent Then Throw New Net.Http.HttpRequestException(partResponse.StatusCode.ToString())
               Dim partBytes = Await partResponse.Content.ReadAsByteArrayAsync()
 
               File.WriteAllBytes(partFile, partBytes)

@@ -59,8 +59,9 @@ Public Class eTDS2021SyncService
         Dim psi As New ProcessStartInfo("powershell", $"-Command Unblock-File -Path '{If(filePath, "").Replace("'", "''")}'")
         psi.CreateNoWindow = True
         psi.UseShellExecute = False
-        Dim startedProcess As Process = Process.Start(psi)
+        Using startedProcess As Process = Process.Start(psi)
         startedProcess.WaitForExit()
+        End Using
     End Sub
 
     Public Shared Function CheckFileLastModifiedAtAsync() As String
@@ -208,6 +209,7 @@ Public Class eTDS2021SyncService
             End Using
         Catch ex As Exception
             Console.WriteLine("Error: " & ex.Message)
+            Return Task.FromException(Of String)(ex)
         End Try
         Return Task.FromResult(Of String)("")
     End Function
@@ -289,7 +291,7 @@ Public Class eTDS2021SyncService
                         End If
                         startInfo.Arguments = ApplicationPath
                         UnblockFile(startInfo.FileName)
-                        Process.Start(startInfo)
+                        Process.Start(startInfo)?.Dispose()
                     Catch ex As Exception
                         WriteToFile("[Error: 202105] " & ex.Message.ToString())
                     End Try

@@ -20,6 +20,18 @@ Public Class CheckUpdateTests
     End Sub
 
     <Fact>
+    Public Sub PackageFromServerIgnoringRangesIsDownloadedWhole()
+        Publish("2601")
+        Dim verDetails As String = Path.Combine(Www, "VerDetails.txt")
+        File.WriteAllText(verDetails, File.ReadAllText(verDetails).Replace(ServerUrl, ServerUrl & "whole/"))
+
+        SyncService.Main({"-checkupdate"})
+
+        Assert.Equal(File.ReadAllBytes(Path.Combine(Www, "eTDS2020ServicePack_Version2601.zip")), File.ReadAllBytes(Path.Combine(Downloads, "eTDS2020ServicePack_Version2601.zip")))
+        Assert.True(File.Exists(Path.Combine(Downloads, "eTDS2020ServicePack_Version2601", "eTDS_ServicePack.exe")))
+    End Sub
+
+    <Fact>
     Public Sub InstalledVersionLogsNoChanges()
         Publish("2600")
 

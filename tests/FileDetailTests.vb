@@ -62,6 +62,22 @@ Public Class FileDetailTests
     End Sub
 
     <Fact>
+    Public Sub FileListTakesFilesInsideAndOutsideBin()
+        Dim application As String = Path.Combine(Folder, "listed")
+        Directory.CreateDirectory(Path.Combine(application, "bin", "Debug"))
+        File.WriteAllText(Path.Combine(application, "bin", "Debug", "eTDSReports.dll"), "reports")
+        File.WriteAllText(Path.Combine(application, "readme.txt"), "readme")
+
+        Dim files As List(Of ClsFileDetail.sfileInfo) = New ClsFileDetail().Main(application).sFileList
+
+        Assert.Equal({"eTDSReports.dll", "readme.txt"}, files.Select(Function(f) f.Name).OrderBy(Function(n) n))
+        Assert.Equal("", files.Single(Function(f) f.Name = "readme.txt").filePath)
+        Dim separator As Char = Path.DirectorySeparatorChar
+        Assert.Equal(separator & "bin" & separator & "Debug", files.Single(Function(f) f.Name = "eTDSReports.dll").filePath)
+        Directory.Delete(application, True)
+    End Sub
+
+    <Fact>
     Public Sub UnZipGivesTheTextBack()
         Dim text As Byte() = Encoding.Unicode.GetBytes("Data Source=eTDS;Initial Catalog=eTDS2012")
         Dim packed As New MemoryStream()
