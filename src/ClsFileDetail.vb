@@ -103,7 +103,7 @@ Public Class ClsFileDetail
             Using fs As New System.IO.FileStream(sFile, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None)
                 fs.Close()
             End Using
-        Catch excE As Exception
+        Catch ex As Exception
             Return True
         End Try
         Return False

@@ -8,8 +8,8 @@ Imports System.Configuration.Install
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Public Class eTDS2021SyncService
     Inherits System.ServiceProcess.ServiceBase
-    Public timer1 As New Timers.Timer
-    Public timer2 As New Timers.Timer
+    Public updateTimer As New Timers.Timer
+    Public localTimer As New Timers.Timer
 
     Public Shared WebServiceLocation As String = "https://liveupdate.example/etdssync/eTDSApplication/GetVersonDetails"
     Public Shared DownloadFileLocation As String = String.Empty
@@ -88,14 +88,14 @@ Public Class eTDS2021SyncService
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Add code here to start your service. 
         Try
-            AddHandler timer1.Elapsed, New System.Timers.ElapsedEventHandler(AddressOf OnElapsedTime)
-            AddHandler timer2.Elapsed, New System.Timers.ElapsedEventHandler(AddressOf OnElapsedTimeLocal)
+            AddHandler updateTimer.Elapsed, AddressOf OnElapsedTime
+            AddHandler localTimer.Elapsed, AddressOf OnElapsedTimeLocal
             'Setting the times for both the timers. The first timer recalls
             'itself every 30 minutes. The second one is set to 20 seconds.
-            timer1.Interval = 1800000
-            timer1.Enabled = True
-            timer2.Interval = 20000
-            timer2.Enabled = True
+            updateTimer.Interval = 1800000
+            updateTimer.Enabled = True
+            localTimer.Interval = 20000
+            localTimer.Enabled = True
 
             WriteToFile("eTDS2021Sync Service is started at " & DateTime.Now)
         Catch ex As Exception

@@ -27,8 +27,8 @@ Public Class ServiceTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Service.timer1.Enabled = False
-        Service.timer2.Enabled = False
+        Service.updateTimer.Enabled = False
+        Service.localTimer.Enabled = False
         SyncService.ApplicationPath = InstalledPath
         If Directory.Exists(TestPath) Then Directory.Delete(TestPath, True)
         If Directory.Exists(Backup) Then Directory.Delete(Backup, True)
@@ -45,9 +45,9 @@ Public Class ServiceTests
     <Fact>
     Public Sub StartSetsBothTimersAndStartAndStopAreLogged()
         Service.StartService()
-        Assert.True(Service.timer1.Enabled And Service.timer2.Enabled)
-        Assert.Equal(1800000, Service.timer1.Interval)
-        Assert.Equal(20000, Service.timer2.Interval)
+        Assert.True(Service.updateTimer.Enabled And Service.localTimer.Enabled)
+        Assert.Equal(1800000, Service.updateTimer.Interval)
+        Assert.Equal(20000, Service.localTimer.Interval)
         Assert.Contains("eTDS2021Sync Service is started at", Log())
 
         Service.StopService()
@@ -78,9 +78,9 @@ Public Class ServiceTests
         Directory.CreateDirectory(TestPath)
 
         Service.StartService()
-        Service.timer1.Enabled = False
-        Service.timer2.AutoReset = False
-        Service.timer2.Interval = 50
+        Service.updateTimer.Enabled = False
+        Service.localTimer.AutoReset = False
+        Service.localTimer.Interval = 50
 
         Assert.True(WaitForLog("[Uninstallation Process started]"))
         Assert.Contains("[Uninstalling as no application found on system from Path : " & SyncService.ApplicationPath & "]", Log())
@@ -93,9 +93,9 @@ Public Class ServiceTests
         Publish("2600")
 
         Service.StartService()
-        Service.timer2.Enabled = False
-        Service.timer1.AutoReset = False
-        Service.timer1.Interval = 50
+        Service.localTimer.Enabled = False
+        Service.updateTimer.AutoReset = False
+        Service.updateTimer.Interval = 50
 
         Assert.True(WaitForLog("No changes detected"))
         Assert.StartsWith("Service is recall at", Log())
