@@ -37,14 +37,14 @@ Public Class ClsFileDetail
                 Dim localcode As Boolean = False
                 strListLocal.sFileList.FindIndex(
                     Function(e)
-                        If serverItem.Name.ToString.ToLower = "base2012etdsver.txt" Then
+                        If serverItem.Name.ToLower = "base2012etdsver.txt" Then
                             serverItem.filePath = "\bin"
                         End If
-                        If serverItem.Name.ToString.ToLower = "etdsliveupdate.xml" Then
+                        If serverItem.Name.ToLower = "etdsliveupdate.xml" Then
                             'Server Upgrade File
                             localcode = True
                         End If
-                        If serverItem.Name.ToString.ToLower = "etdsliveupdateserver.xml" Then
+                        If serverItem.Name.ToLower = "etdsliveupdateserver.xml" Then
                             'Server Upgrade File
                             localcode = True
                         End If
@@ -62,7 +62,7 @@ Public Class ClsFileDetail
                 End If
             Next
         Catch ex As Exception
-            eTDS2021SyncService.WriteToFile("[Error: 202108] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202108] " & ex.Message)
         End Try
         Return diffListCodes
     End Function
@@ -79,7 +79,7 @@ Public Class ClsFileDetail
                 If System.IO.File.Exists(strFileNameWithPath) Then
                     fInfo.fileName = strFileNameWithPath
                     fInfo.Name = System.IO.Path.GetFileName(strFileNameWithPath)
-                    Dim fullNameWithPath = Convert.ToString(System.IO.Path.GetDirectoryName(strFileNameWithPath)) & "\"
+                    Dim fullNameWithPath = System.IO.Path.GetDirectoryName(strFileNameWithPath) & "\"
                     If fInfo.Name.ToLower = "etdsliveupdate.xml" Or fInfo.Name.ToLower = "etdsliveupdateserver.xml" Then
                         fInfo.filePath = fullNameWithPath.Replace(MainPath, "").TrimEnd("\")
                         fInfo.filePath = fInfo.filePath.Replace("\bin", "").TrimEnd("\")
@@ -94,7 +94,7 @@ Public Class ClsFileDetail
                 fileList.sFileList.Add(fInfo)
             Next
         Catch ex As Exception
-            eTDS2021SyncService.WriteToFile("[Error: 202109] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202109] " & ex.Message)
         End Try
         Return fileList
     End Function
@@ -144,7 +144,7 @@ Public Class ClsFileDetail
                             isDownloaded = True
                         Catch exm1 As Exception
                             isDownloaded = False
-                            eTDS2021SyncService.WriteToFile("[Error: 202110] " & exm1.Message.ToString)
+                            eTDS2021SyncService.WriteToFile("[Error: 202110] " & exm1.Message)
                         End Try
                     End Try
                 End Try
@@ -156,7 +156,7 @@ Public Class ClsFileDetail
             End If
 
         Catch ex As Exception
-            eTDS2021SyncService.WriteToFile("[Error: 202111] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202111] " & ex.Message)
         End Try
     End Sub
     Public Shared Sub DownloadFileAndCopyOverwrite(ByVal UrlAddress As String, ByVal eTDSApplicationPath As String, ByVal LocalDownloadPath As String, ByVal sActualFileName As String, ByVal fileDetail As sfileInfo, ByVal CurrentVersion As String)
@@ -177,7 +177,7 @@ Public Class ClsFileDetail
                         Client.DownloadFile(UrlAddress, actualFileName)
                         isDownloaded = True
                     Catch exm As Exception
-                        eTDS2021SyncService.WriteToFile("[Error: 202110] " & exm.Message.ToString)
+                        eTDS2021SyncService.WriteToFile("[Error: 202110] " & exm.Message)
                         isDownloaded = False
                     End Try
                 End Try
@@ -189,7 +189,7 @@ Public Class ClsFileDetail
             End If
 
         Catch ex As Exception
-            eTDS2021SyncService.WriteToFile("[Error: 202111] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202111] " & ex.Message)
         End Try
     End Sub
     Public Shared Sub ExtractFileAndReplaceActualFile(ByVal DownLoadedFileName As String, ByVal eTDSApplicationPath As String, ByVal LocalDownloadPath As String, ByVal sActualFileName As String, ByVal fileDetail As sfileInfo, ByVal CurrentVersion As String)
@@ -217,7 +217,7 @@ Public Class ClsFileDetail
                     IO.File.SetLastWriteTime(downloadedFile.FullName.Replace("~", ".").Replace(".zip", ""), utime)
                 End If
             Catch ex As Exception
-                eTDS2021SyncService.WriteToFile("[Error: 202113] " & ex.Message.ToString)
+                eTDS2021SyncService.WriteToFile("[Error: 202113] " & ex.Message)
             End Try
             If sActualFileName.ToLower <> "base2012etdsver.txt" Then
                 Dim sDestinationpath As String = ""
@@ -226,7 +226,7 @@ Public Class ClsFileDetail
                     eTDSApplicationPath = eTDSApplicationPath.Replace("\bin\bin\", "\bin\")
                     eTDSApplicationPath = eTDSApplicationPath.Replace("\Debug\Debug\", "\Debug\")
                 Catch exz As Exception
-                    eTDS2021SyncService.WriteToFile("[Error: 202115] " & exz.Message.ToString)
+                    eTDS2021SyncService.WriteToFile("[Error: 202115] " & exz.Message)
                 End Try
                 Try
                     sDestinationpath = IO.Path.Combine(eTDSApplicationPath & "\" & fileDetail.filePath.TrimEnd("\") & "\" & sActualFileName)
@@ -234,7 +234,7 @@ Public Class ClsFileDetail
                     eTDS2021SyncService.WriteToFile("[Coping File] " & sDestinationpath)
                     IO.File.Copy(destinationFolder, sDestinationpath, True)
                 Catch ex As Exception
-                    eTDS2021SyncService.WriteToFile("[Error: 202112] " & ex.Message.ToString)
+                    eTDS2021SyncService.WriteToFile("[Error: 202112] " & ex.Message)
                     Dim AppendStr As String = IO.Path.GetDirectoryName(sActualFileName) & "\" & IO.Path.GetFileNameWithoutExtension(sActualFileName) & "_N" & IO.Path.GetExtension(sActualFileName)
                     sDestinationpath = eTDSApplicationPath & "\" & fileDetail.filePath.TrimEnd("\") & "\" & AppendStr
                     sDestinationpath = sDestinationpath.Replace("\\", "\").Replace("\\", "\").Replace("\bin\bin\", "\bin\").Replace("\Debug\Debug\", "\Debug\")
@@ -247,7 +247,7 @@ Public Class ClsFileDetail
                         IO.File.SetLastWriteTime(sDestinationpath, utime)
                     End If
                 Catch ex As Exception
-                    eTDS2021SyncService.WriteToFile("[Error: 202113] " & ex.Message.ToString)
+                    eTDS2021SyncService.WriteToFile("[Error: 202113] " & ex.Message)
                 End Try
             Else
                 eTDS2021SyncService.WriteToFile("[Updating Baseversion] ")
@@ -260,7 +260,7 @@ Public Class ClsFileDetail
                 UpdateVersionDetailsInDB(destinationFolder)
             End If
         Catch ex As Exception
-            eTDS2021SyncService.WriteToFile("[Error: 202114] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202114] " & ex.Message)
         End Try
     End Sub
     Public Shared Function UnZip(ByVal compressedText As String) As String
@@ -293,7 +293,7 @@ Public Class ClsFileDetail
                 ZipFile.ExtractToDirectory(actualFilePath, destinationFolder)
             End If
         Catch ex As Exception
-            eTDS2021SyncService.WriteToFile("[Error: 202114] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202114] " & ex.Message)
         End Try
     End Sub
     Public Shared Function UpdateVersionDetailsInDB(ByVal strVersionFileName As String) As Boolean
@@ -333,7 +333,7 @@ Public Class ClsFileDetail
                 End Using
                 Return True
             Catch ex As Exception
-                eTDS2021SyncService.WriteToFile("[Error: 202116] " & ex.Message.ToString)
+                eTDS2021SyncService.WriteToFile("[Error: 202116] " & ex.Message)
             End Try
             If connectionString.Trim = "" Then
                 eTDS2021SyncService.WriteToFile("[Error: 202117B] Connection not established.")
@@ -353,7 +353,7 @@ Public Class ClsFileDetail
             bln = True
         Catch ex As Exception
             bln = False
-            eTDS2021SyncService.WriteToFile("[Error: 202118] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202118] " & ex.Message)
         Finally
             close_connect()
         End Try
@@ -366,7 +366,7 @@ Public Class ClsFileDetail
             cmd.CommandTimeout = 16000
             Return cmd.ExecuteScalar
         Catch ex As Exception
-            eTDS2021SyncService.WriteToFile("[Error: 202119] " & ex.Message.ToString)
+            eTDS2021SyncService.WriteToFile("[Error: 202119] " & ex.Message)
         Finally
             close_connect()
         End Try

@@ -33,7 +33,7 @@ Public Class eTDS2021SyncService
                             Try
                                 CheckLatest()
                             Catch ex As Exception
-                                WriteToFile("[Error: 202100] " & ex.Message.ToString())
+                                WriteToFile("[Error: 202100] " & ex.Message)
                             End Try
                     End Select
                 Else
@@ -51,7 +51,7 @@ Public Class eTDS2021SyncService
                 System.ServiceProcess.ServiceBase.Run(ServicesToRun)
             End If
         Catch ex As Exception
-            WriteToFile("[Error: 202101] " & ex.Message.ToString())
+            WriteToFile("[Error: 202101] " & ex.Message)
         End Try
     End Sub
 
@@ -99,7 +99,7 @@ Public Class eTDS2021SyncService
 
             WriteToFile("eTDS2021Sync Service is started at " & DateTime.Now)
         Catch ex As Exception
-            WriteToFile("[Error: 202102] " & ex.Message.ToString())
+            WriteToFile("[Error: 202102] " & ex.Message)
         End Try
     End Sub
 
@@ -110,34 +110,34 @@ Public Class eTDS2021SyncService
             If System.IO.File.Exists(eTDS2021SyncService.ApplicationPath & "\eTDS2021SyncService.exe") And System.IO.File.Exists(eTDS2021SyncService.ApplicationPath & "\Newtonsoft.Json.dll") Then
 
 
-                If (Not System.IO.Directory.Exists(eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup")) Then
-                    System.IO.Directory.CreateDirectory(eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup")
+                If (Not System.IO.Directory.Exists(eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup")) Then
+                    System.IO.Directory.CreateDirectory(eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup")
                 End If
 
-                If System.IO.Directory.Exists(eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup") Then
-                    System.IO.File.Copy(eTDS2021SyncService.ApplicationPath & "\eTDS2021SyncService.exe", eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup\eTDS2021SyncService.exe", True)
-                    System.IO.File.Copy(eTDS2021SyncService.ApplicationPath & "\Newtonsoft.Json.dll", eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup\Newtonsoft.Json.dll", True)
+                If System.IO.Directory.Exists(eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup") Then
+                    System.IO.File.Copy(eTDS2021SyncService.ApplicationPath & "\eTDS2021SyncService.exe", eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup\eTDS2021SyncService.exe", True)
+                    System.IO.File.Copy(eTDS2021SyncService.ApplicationPath & "\Newtonsoft.Json.dll", eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup\Newtonsoft.Json.dll", True)
                 End If
             End If
 
             If Not System.IO.File.Exists(eTDS2021SyncService.ApplicationPath & "\eTDS2021SyncService.exe") Or Not System.IO.File.Exists(eTDS2021SyncService.ApplicationPath & "\Newtonsoft.Json.dll") Then
 
 
-                If (System.IO.File.Exists(eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup\eTDS2021SyncService.exe") And System.IO.File.Exists(eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup\Newtonsoft.Json.dll")) Then
+                If (System.IO.File.Exists(eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup\eTDS2021SyncService.exe") And System.IO.File.Exists(eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup\Newtonsoft.Json.dll")) Then
 
                     If Not System.IO.Directory.Exists(eTDS2021SyncService.ApplicationPath) Then
                         System.IO.Directory.CreateDirectory(eTDS2021SyncService.ApplicationPath)
                     End If
 
                     If System.IO.Directory.Exists(eTDS2021SyncService.ApplicationPath) Then
-                        System.IO.File.Copy(eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup\eTDS2021SyncService.exe", eTDS2021SyncService.ApplicationPath & "\eTDS2021SyncService.exe", True)
-                        System.IO.File.Copy(eTDS2021SyncService.ApplicationPath.ToString().Substring(0, 2) & "\eTDS2021Backup\Newtonsoft.Json.dll", eTDS2021SyncService.ApplicationPath & "\Newtonsoft.Json.dll", True)
+                        System.IO.File.Copy(eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup\eTDS2021SyncService.exe", eTDS2021SyncService.ApplicationPath & "\eTDS2021SyncService.exe", True)
+                        System.IO.File.Copy(eTDS2021SyncService.ApplicationPath.Substring(0, 2) & "\eTDS2021Backup\Newtonsoft.Json.dll", eTDS2021SyncService.ApplicationPath & "\Newtonsoft.Json.dll", True)
                     End If
                 End If
             End If
 
         Catch ex As Exception
-            WriteToFile("[Error: 202120] " & ex.Message.ToString())
+            WriteToFile("[Error: 202120] " & ex.Message)
         End Try
 
     End Sub
@@ -155,7 +155,7 @@ Public Class eTDS2021SyncService
                 End If
             End If
         Catch ex As Exception
-            WriteToFile("[Error: 202120] " & ex.Message.ToString())
+            WriteToFile("[Error: 202120] " & ex.Message)
         End Try
     End Sub
 
@@ -164,7 +164,7 @@ Public Class eTDS2021SyncService
             ManagedInstallerClass.InstallHelper(New String() {"/u", Reflection.Assembly.GetExecutingAssembly().Location})
             WriteToFile("[Uninstallation Process started]")
         Catch ex As Exception
-            WriteToFile("[Error: 202121] " & ex.Message.ToString())
+            WriteToFile("[Error: 202121] " & ex.Message)
         End Try
     End Sub
 
@@ -178,13 +178,13 @@ Public Class eTDS2021SyncService
             End If
 
         Catch ex As Exception
-            WriteToFile("[Error: 202103] " & ex.Message.ToString())
+            WriteToFile("[Error: 202103] " & ex.Message)
         End Try
         WriteToFile("Service is recall at " & DateTime.Now)
         Try
             CheckLatest()
         Catch ex As Exception
-            WriteToFile("[Error: 202104] " & ex.Message.ToString())
+            WriteToFile("[Error: 202104] " & ex.Message)
         End Try
 
     End Sub
@@ -245,7 +245,7 @@ Public Class eTDS2021SyncService
             Dim pipfiles() As String = IO.Directory.GetFiles(dir, "*.*")
 
         Catch ex As Exception
-            WriteToFile("[Error: 202107] " & ex.Message.ToString())
+            WriteToFile("[Error: 202107] " & ex.Message)
         End Try
         Return ""
     End Function
@@ -293,14 +293,14 @@ Public Class eTDS2021SyncService
                         UnblockFile(startInfo.FileName)
                         Process.Start(startInfo)?.Dispose()
                     Catch ex As Exception
-                        WriteToFile("[Error: 202105] " & ex.Message.ToString())
+                        WriteToFile("[Error: 202105] " & ex.Message)
                     End Try
                 End If
             Else
                 WriteToFile("No changes detected in eTDS2021. Application has updated upto " & CurrentVersion)
             End If
         Catch ex As Exception
-            WriteToFile("[Error: 202106] " & ex.Message.ToString())
+            WriteToFile("[Error: 202106] " & ex.Message)
         End Try
     End Sub
 
