@@ -419,27 +419,25 @@ ReConnect:
             End Try
         Loop
     End Sub
-    Public Shared Function EncryptString(ByVal XMLFilePath As String) As String
-        If Not XMLFilePath.ToLower.Contains("data source") Then
-            Return XMLFilePath
+    Public Shared Function EncryptString(ByVal text As String) As String
+        If Not text.ToLower.Contains("data source") Then
+            Return text
         End If
         Try
-            Dim str As String = XMLFilePath
-            Dim encbuff As Byte() = New Byte(str.Length) {}
-            encbuff = System.Text.Encoding.UTF8.GetBytes(str)
+            Dim encbuff As Byte() = System.Text.Encoding.UTF8.GetBytes(text)
             Dim enStr As String = Convert.ToBase64String(encbuff)
-            XMLFilePath = "G$H01L2" & enStr & "X#45YR0"
-            Return XMLFilePath
+            text = "G$H01L2" & enStr & "X#45YR0"
+            Return text
         Catch ex As Exception
             Return ""
         End Try
     End Function
-    Public Shared Function DecryptString(ByVal XMLFilePath As String) As String
-        If XMLFilePath.ToLower.Contains("data source") Then
-            Return XMLFilePath
+    Public Shared Function DecryptString(ByVal text As String) As String
+        If text.ToLower.Contains("data source") Then
+            Return text
         End If
         Try
-            Dim str As String = XMLFilePath
+            Dim str As String = text
             str = str.Substring(7, str.Length - 14)
             Dim encoding As System.Text.UTF8Encoding = New System.Text.UTF8Encoding()
             Dim utf8Decode As System.Text.Decoder = encoding.GetDecoder()

@@ -69,7 +69,7 @@ Public Class eTDS2021SyncService
         Dim dirInfo As DirectoryInfo = New DirectoryInfo(directoryPath)
         Dim directoryName = dirInfo.Name
         Dim values As List(Of Object) = New List(Of Object)()
-        Dim connClient As Dictionary(Of String, Object)
+        Dim filesByFolder As New Dictionary(Of String, Object)()
         Dim output As String
 
         For Each filePath As String In Directory.GetFiles(directoryPath, ".", SearchOption.AllDirectories)
@@ -77,10 +77,8 @@ Public Class eTDS2021SyncService
             values.Add(New With {.filename = fInfo.DirectoryName.Substring(fInfo.DirectoryName.IndexOf("\bin\")) & "\" & fInfo.Name, .modifieddate = fInfo.LastWriteTimeUtc.ToString("yyyy-MM-ddTHH:mm:ssZ")})
         Next
 
-        Dim connClient1 = New Dictionary(Of String, Object)()
-        connClient1.Add(directoryName, values)
-        connClient = connClient1
-        output = JsonConvert.SerializeObject(connClient, Formatting.Indented)
+        filesByFolder.Add(directoryName, values)
+        output = JsonConvert.SerializeObject(filesByFolder, Formatting.Indented)
         Return output
     End Function
 
